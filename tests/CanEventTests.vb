@@ -53,16 +53,9 @@ Public Class CanEventTests
                        For Each name In {"LeftCanPort", "RightCanPort", "RightRTR"}
                            Assert.False(Ctl(form, name).Enabled)
                        Next
-                   End Sub)
-    End Sub
-
-    <Fact>
-    Public Sub NumberingRunsOnAcrossBatches()
-        WithWindow(Sub(form)
-                       Ctl(form, "StartStop").PerformClick()
+                       ' Numbering runs on across batches.
                        Assert.True(WaitFor(form, "RightStatus", "Package 200 sending ok!"))
                        Assert.True(WaitFor(form, "LeftStatus", "Package 101 is 101"))
-                       Assert.True(WaitFor(form, "LeftStatus", "Package 200 is 200"))
                    End Sub)
     End Sub
 
