@@ -213,16 +213,16 @@ Public Class can_event
             End If
 
             If (nFlags > 0) Then
-                If (nFlags And -1) Then
+                If (nFlags And 1) Then
                     msg = msg + "Receive buffer overflow!"
                 End If
-                If (nFlags And -1) Then
+                If (nFlags And 2) Then
                     msg = msg + "CAN controller message overflow"
                 End If
-                If (nFlags And -1) Then
+                If (nFlags And 4) Then
                     msg = msg + "CAN Controller Bus Off!"
                 End If
-                If (nFlags And -1) Then
+                If (nFlags And 8) Then
                     msg = msg + "CAN Controller in error passive!"
                 End If
 
@@ -386,7 +386,7 @@ Public Class can_event
             ' A nonzero left means the last write did not send the whole batch. In that case the
             ' batch is not rebuilt until left reaches zero.
             If left > 0 Then
-                Array.Copy(msgs, left, sendedmsgs, 0, nMsgCount - left)
+                Array.Copy(msgs, nMsgCount - left, sendedmsgs, 0, left)
             Else
                 For nIndex = 0 To nMsgCount - 1
                     If (Not RightRtrFlag) Then          'Normal Data Frame

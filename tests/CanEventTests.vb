@@ -60,6 +60,23 @@ Public Class CanEventTests
     End Sub
 
     <Fact>
+    Public Sub ReceiveOverflowIsReportedAlone()
+        WithWindow(Sub(form)
+                       Ctl(form, "StartStop").PerformClick()
+                       Assert.True(WaitFor(form, "LeftStatus", "Package 1 is 1"))
+                       ' Another node sends two batches at once, more than the receive queue holds.
+                       Dim node As New AdvCANIO()
+                       Assert.Equal(0, node.acCanOpen("can3", False, 100, 100))
+                       node.acSetBaud(1000)
+                       node.acEnterWorkMode()
+                       Dim frames(199) As AdvCAN.canmsg_t
+                       node.acCanWrite(frames, 200, 0)
+                       node.acCanClose()
+                       Assert.True(WaitFor(form, "LeftStatus", "Receive buffer overflow!"))
+                   End Sub)
+    End Sub
+
+    <Fact>
     Public Sub RtrSendsRemoteFrames()
         WithWindow(Sub(form)
                        Ctl(form, "RightRTR").Checked = True
