@@ -8,12 +8,12 @@ Partial Class can_event
         m_bRun2 = 0
         Device1.acCanClose()
         Device2.acCanClose()
-        On Error GoTo L0
+        On Error GoTo ReleaseComponents
         Thread1.Abort()
         Thread1.Join()
         Thread2.Abort()
         Thread2.Join()
-L0:
+ReleaseComponents:
         If disposing Then
             If Not (components Is Nothing) Then
                 components.Dispose()
