@@ -123,9 +123,9 @@ namespace can_event
 		/// <summary>
 		/// 清理所有正在使用的资源。
 		/// </summary>
-		protected override void Dispose( bool e)
+		protected override void Dispose( bool disposing)
 		{
-			if( e )
+			if( disposing )
 			{
 				// The finally block makes sure the base form is released even if close() throws.
 				try
