@@ -274,8 +274,6 @@ Public Class can_event
 
         Dim ListDelegate, EButtonDelegate As myDelegate
 
-        Dim vString As String
-
         Baud = 1000 'kHz
 
         sended_rtr_count = 0
@@ -393,8 +391,7 @@ Public Class can_event
                         ' Frames in a batch are numbered on from the running total. With
                         ' nFrameIndex = 0 and 100 messages, the batch carries 1 to 100. After a
                         ' full send, the next batch carries 101 to 200.
-                        vString = Convert.ToString(nFrameIndex + 1 + nIndex)
-                        echobuf = vString.ToCharArray
+                        echobuf = Convert.ToString(nFrameIndex + 1 + nIndex).ToCharArray
                         For i = 0 To echobuf.Length - 1
                             ' Each decimal digit becomes one data byte, and length is the digit
                             ' count. For example, frame 123 is sent as bytes 1, 2, 3 with length
