@@ -233,7 +233,6 @@ Public Class can_event
                 ' Only the first rcv_count entries of msgs hold new frames. Numbering continues
                 ' across calls: with nReads = 100, the third frame here is package 103.
                 For nIndex = 0 To rcv_count - 1
-                    msg = msg + " "
                     msg = "Package "
                     msg = msg + Convert.ToString(nReads + nIndex + 1) + " is "
                     ' An id of -1 marks a frame the receive loop reports as incorrect. Its data is
